@@ -51,7 +51,7 @@ Public Class Gen3CDSign
             Dim stamper As PdfStamper = PdfStamper.CreateSignature(reader, New FileStream(OutputPDF, FileMode.Create, FileAccess.Write), "\"c, tempDir, True)
             Dim appearance As PdfSignatureAppearance = stamper.SignatureAppearance
             appearance.SetVisibleSignature(New Rectangle(Convert.ToSingle(X1pos), Convert.ToSingle(Y1Pos), Convert.ToSingle(X2pos), Convert.ToSingle(Y2Pos)), IIf((PageNo = -1), stamper.Reader.NumberOfPages, PageNo), FldName)
-            appearance.SetCrypto(akp1, chain1, Nothing, PdfSignatureAppearance.WINCER_SIGNED)
+            appearance.SetCrypto(akp1, chain1, Nothing, PdfSignatureAppearance.WincerSigned)
             appearance.SignDate = DateTime.Now
             appearance.Render = PdfSignatureAppearance.SignatureRender.NameAndDescription
             ' The actual signing is done by the Close() method.
@@ -69,7 +69,8 @@ Public Class Gen3CDSign
         Dim ks As Pkcs12Store
         Try
             ' **** Reading the PFX file ****
-            ks = New Pkcs12Store(New FileStream(CertFl, FileMode.Open, FileAccess.Read), CertPwd)
+            ks = New Pkcs12StoreBuilder().Build()
+            ks.Load(New FileStream(CertFl, FileMode.Open, FileAccess.Read), CertPwd.ToCharArray())
             Dim index As System.Collections.IEnumerator = ks.Aliases.GetEnumerator()
             Do While index.MoveNext()
                 alias1 = index.Current
@@ -105,7 +106,7 @@ Public Class Gen3CDSign
             appearance.SetCrypto(Nothing, chain2, Nothing, Nothing)
             appearance.SignDate = DateTime.Now
             appearance.Render = PdfSignatureAppearance.SignatureRender.NameAndDescription
-            Dim dic As PdfSignature = New PdfSignature(PdfName.ADOBE_PPKMS, PdfName.ADBE_PKCS7_SHA1)
+            Dim dic As PdfSignature = New PdfSignature(PdfName.AdobePpkms, PdfName.AdbePkcs7Sha1)
             dic.Date = New PdfDate(appearance.SignDate)
             dic.Name = PdfPKCS7.GetSubjectFields(chain2(0)).GetField("CN")
             If (appearance.Reason <> "") Then dic.Reason = appearance.Reason
