@@ -113,7 +113,7 @@ Public Class Gen3CDSign
             If (appearance.Location <> "") Then dic.Location = appearance.Location
             If (appearance.Contact <> "") Then dic.Contact = appearance.Contact
             appearance.CryptoDictionary = dic
-            Dim cmp As Hashtable = New Hashtable()
+            Dim cmp As NullValueDictionary(Of PdfName, Integer) = New NullValueDictionary(Of PdfName, Integer)()
             cmp(PdfName.CONTENTS) = 8002
             appearance.PreClose(cmp)
             Dim lenx As Integer = 0
@@ -179,6 +179,7 @@ Public Class Gen3CDSign
         Dim signedMessage As New SignedCms(content, detached)
         Dim signer As New CmsSigner(signercert)
         signer.IncludeOption = X509IncludeOption.EndCertOnly
+        signer.DigestAlgorithm = New Oid("1.3.14.3.2.26")
         signedMessage.ComputeSignature(signer, False)
         Return signedMessage.Encode()
     End Function
