@@ -5,22 +5,18 @@ Module TestData
     Public Const SignerName As String = "Test Signer"
     Public Const SignerEmail As String = "signer@example.org"
     Public ReadOnly Folder As String = Directory.CreateTempSubdirectory().FullName
-    Public ReadOnly Cert As X509Certificate2 = MakeCertificate()
     Public ReadOnly PfxFile As String = WritePfx()
+    Public ReadOnly Cert As X509Certificate2 = X509CertificateLoader.LoadPkcs12FromFile(PfxFile, Password, X509KeyStorageFlags.Exportable)
     Public ReadOnly InputPdf As String = WritePdf()
-
-    Private Function MakeCertificate() As X509Certificate2
-        Using rsa As RSA = RSA.Create(2048)
-            Dim request As New CertificateRequest("CN=" & SignerName & ", E=" & SignerEmail, rsa, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
-            Using made As X509Certificate2 = request.CreateSelfSigned(DateTimeOffset.Now.AddDays(-1), DateTimeOffset.Now.AddDays(30))
-                Return X509CertificateLoader.LoadPkcs12(made.Export(X509ContentType.Pfx, Password), Password, X509KeyStorageFlags.Exportable)
-            End Using
-        End Using
-    End Function
 
     Private Function WritePfx() As String
         Dim file As String = Path.Combine(Folder, "signer.pfx")
-        System.IO.File.WriteAllBytes(file, Cert.Export(X509ContentType.Pfx, Password))
+        Using rsa As RSA = RSA.Create(2048)
+            Dim request As New CertificateRequest("CN=" & SignerName & ", E=" & SignerEmail, rsa, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
+            Using made As X509Certificate2 = request.CreateSelfSigned(DateTimeOffset.Now.AddDays(-1), DateTimeOffset.Now.AddDays(30))
+                System.IO.File.WriteAllBytes(file, made.Export(X509ContentType.Pfx, Password))
+            End Using
+        End Using
         Return file
     End Function
 
