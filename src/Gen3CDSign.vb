@@ -44,11 +44,13 @@ Public Class Gen3CDSign
         Dim Rstr As String = ""
         If (LicInf <> "DARETOCRACKME!") Then Return "-1"
         If (CertSel1 = False) Then Return "Certificate is not selected or invalid."
+        Dim fout As FileStream = Nothing
         Try
             Dim reader As PdfReader = New PdfReader(inputPDF)
             If (PageNo = reader.NumberOfPages) And LastFlag Then Return "LAST PAGE"
             Dim tempDir As String = System.IO.Path.GetTempPath()
-            Dim stamper As PdfStamper = PdfStamper.CreateSignature(reader, New FileStream(OutputPDF, FileMode.Create, FileAccess.Write), "\"c, tempDir, True)
+            fout = New FileStream(OutputPDF, FileMode.Create, FileAccess.Write)
+            Dim stamper As PdfStamper = PdfStamper.CreateSignature(reader, fout, "\"c, tempDir, True)
             Dim appearance As PdfSignatureAppearance = stamper.SignatureAppearance
             appearance.SetVisibleSignature(New Rectangle(Convert.ToSingle(X1pos), Convert.ToSingle(Y1Pos), Convert.ToSingle(X2pos), Convert.ToSingle(Y2Pos)), IIf((PageNo = -1), stamper.Reader.NumberOfPages, PageNo), FldName)
             appearance.SetCrypto(akp1, chain1, Nothing, PdfSignatureAppearance.WincerSigned)
@@ -58,6 +60,8 @@ Public Class Gen3CDSign
             stamper.Close()
         Catch ex As Exception
             Return ex.Message
+        Finally
+            If fout IsNot Nothing Then fout.Close()
         End Try
         Return "1"
     End Function
@@ -96,11 +100,13 @@ Public Class Gen3CDSign
         Dim Rstr As String = ""
         If (LicInf <> "DARETOCRACKME!") Then Return "-1"
         If (CertSel2 = False) Then Return "Certificate is not selected or invalid."
+        Dim fout As FileStream = Nothing
         Try
             Dim reader As iTextSharp.text.pdf.PdfReader = New iTextSharp.text.pdf.PdfReader(inputPDF)
             If (PageNo = reader.NumberOfPages) And LastFlag Then Return "LAST PAGE"
             Dim tempDir As String = System.IO.Path.GetTempPath()
-            Dim stamper As PdfStamper = PdfStamper.CreateSignature(reader, New FileStream(OutputPDF, FileMode.Create, FileAccess.Write), "\"c, tempDir, True)
+            fout = New FileStream(OutputPDF, FileMode.Create, FileAccess.Write)
+            Dim stamper As PdfStamper = PdfStamper.CreateSignature(reader, fout, "\"c, tempDir, True)
             Dim appearance As PdfSignatureAppearance = stamper.SignatureAppearance
             appearance.SetVisibleSignature(New Rectangle(Convert.ToSingle(X1pos), Convert.ToSingle(Y1Pos), Convert.ToSingle(X2pos), Convert.ToSingle(Y2Pos)), IIf((PageNo = -1), stamper.Reader.NumberOfPages, PageNo), FldName)
             appearance.SetCrypto(Nothing, chain2, Nothing, Nothing)
@@ -138,6 +144,8 @@ Public Class Gen3CDSign
             appearance.Close(dic2)
         Catch ex As Exception
             Return ex.Message
+        Finally
+            If fout IsNot Nothing Then fout.Close()
         End Try
         Return "1"
     End Function
