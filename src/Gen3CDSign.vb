@@ -25,10 +25,10 @@ Public Class Gen3CDSign
 
 #End Region
     Dim LicInf As String
-    Dim CertSel1 As [Boolean]
+    Dim CertSel1 As Boolean
     Dim akp1 As Org.BouncyCastle.Crypto.AsymmetricKeyParameter
     Dim chain1() As Org.BouncyCastle.X509.X509Certificate
-    Dim CertSel2 As [Boolean]
+    Dim CertSel2 As Boolean
     Dim chain2() As Org.BouncyCastle.X509.X509Certificate
     Dim card2 As System.Security.Cryptography.X509Certificates.X509Certificate2
     Public Sub InitData(ByVal InitInf As String)
@@ -52,7 +52,7 @@ Public Class Gen3CDSign
             fout = New FileStream(OutputPDF, FileMode.Create, FileAccess.Write)
             Dim stamper As PdfStamper = PdfStamper.CreateSignature(reader, fout, "\"c, tempDir, True)
             Dim appearance As PdfSignatureAppearance = stamper.SignatureAppearance
-            appearance.SetVisibleSignature(New Rectangle(Convert.ToSingle(X1pos), Convert.ToSingle(Y1Pos), Convert.ToSingle(X2pos), Convert.ToSingle(Y2Pos)), IIf((PageNo = -1), stamper.Reader.NumberOfPages, PageNo), FldName)
+            appearance.SetVisibleSignature(New Rectangle(X1pos, Y1Pos, X2pos, Y2Pos), IIf((PageNo = -1), stamper.Reader.NumberOfPages, PageNo), FldName)
             appearance.SetCrypto(akp1, chain1, Nothing, PdfSignatureAppearance.WincerSigned)
             appearance.SignDate = DateTime.Now
             appearance.Render = PdfSignatureAppearance.SignatureRender.NameAndDescription
@@ -108,7 +108,7 @@ Public Class Gen3CDSign
             fout = New FileStream(OutputPDF, FileMode.Create, FileAccess.Write)
             Dim stamper As PdfStamper = PdfStamper.CreateSignature(reader, fout, "\"c, tempDir, True)
             Dim appearance As PdfSignatureAppearance = stamper.SignatureAppearance
-            appearance.SetVisibleSignature(New Rectangle(Convert.ToSingle(X1pos), Convert.ToSingle(Y1Pos), Convert.ToSingle(X2pos), Convert.ToSingle(Y2Pos)), IIf((PageNo = -1), stamper.Reader.NumberOfPages, PageNo), FldName)
+            appearance.SetVisibleSignature(New Rectangle(X1pos, Y1Pos, X2pos, Y2Pos), IIf((PageNo = -1), stamper.Reader.NumberOfPages, PageNo), FldName)
             appearance.SetCrypto(Nothing, chain2, Nothing, Nothing)
             appearance.SignDate = DateTime.Now
             appearance.Render = PdfSignatureAppearance.SignatureRender.NameAndDescription
