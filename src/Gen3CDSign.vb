@@ -41,7 +41,6 @@ Public Class Gen3CDSign
         card2 = Nothing
     End Sub
     Public Function SignDoc1(ByVal inputPDF As String, ByVal OutputPDF As String, ByVal PageNo As Integer, ByVal FldName As String, ByVal X1pos As Integer, ByVal Y1Pos As Integer, ByVal X2pos As Integer, ByVal Y2Pos As Integer, LastFlag As Boolean) As String
-        Dim Rstr As String = ""
         If (LicInf <> "DARETOCRACKME!") Then Return "-1"
         If (CertSel1 = False) Then Return "Certificate is not selected or invalid."
         Dim fout As FileStream = Nothing
@@ -97,7 +96,6 @@ Public Class Gen3CDSign
         Return Rstr
     End Function
     Public Function SignDoc2(ByVal inputPDF As String, ByVal OutputPDF As String, ByVal PageNo As Integer, ByVal FldName As String, ByVal X1pos As Integer, ByVal Y1Pos As Integer, ByVal X2pos As Integer, ByVal Y2Pos As Integer, LastFlag As Boolean) As String
-        Dim Rstr As String = ""
         If (LicInf <> "DARETOCRACKME!") Then Return "-1"
         If (CertSel2 = False) Then Return "Certificate is not selected or invalid."
         Dim fout As FileStream = Nothing
@@ -126,7 +124,6 @@ Public Class Gen3CDSign
             Dim bf1() As Byte = New Byte(8191) {}
             Dim hashAlgorithm1 As HashAlgorithm = New SHA1CryptoServiceProvider()
             Dim aa As Stream = appearance.RangeStream
-            lenx = 0
             While True
                 lenx = aa.Read(bf1, 0, 8192)
                 If (lenx > 0) Then
@@ -150,7 +147,6 @@ Public Class Gen3CDSign
         Return "1"
     End Function
     Public Function SelectCertificate2(ByVal Nm As String, ByVal emal As String, ByVal sno As String) As String
-        Dim Rstr As String = ""
         Dim i1 As Integer
         If (LicInf <> "DARETOCRACKME!") Then Return "-1"
         CertSel2 = False
@@ -175,9 +171,8 @@ Public Class Gen3CDSign
             Dim cpc As New Org.BouncyCastle.X509.X509CertificateParser
             ReDim chain2(0)
             chain2(0) = cpc.ReadCertificate(card2.RawData)
-            Rstr = "1"
             CertSel2 = True
-            Return Rstr
+            Return "1"
         Catch ex As Exception
             Return ("-3")
         End Try
