@@ -74,9 +74,9 @@ Public Class Gen3CDSign
             ' **** Reading the PFX file ****
             ks = New Pkcs12StoreBuilder().Build()
             ks.Load(New FileStream(CertFl, FileMode.Open, FileAccess.Read), CertPwd.ToCharArray())
-            Dim index As System.Collections.IEnumerator = ks.Aliases.GetEnumerator()
-            Do While index.MoveNext()
-                alias1 = index.Current
+            Dim aliases As System.Collections.IEnumerator = ks.Aliases.GetEnumerator()
+            Do While aliases.MoveNext()
+                alias1 = aliases.Current
                 If ks.IsKeyEntry(alias1) Then
                     Exit Do
                 End If
@@ -117,23 +117,23 @@ Public Class Gen3CDSign
             If (appearance.Location <> "") Then dic.Location = appearance.Location
             If (appearance.Contact <> "") Then dic.Contact = appearance.Contact
             appearance.CryptoDictionary = dic
-            Dim cmp As NullValueDictionary(Of PdfName, Integer) = New NullValueDictionary(Of PdfName, Integer)()
-            cmp(PdfName.CONTENTS) = 8002
-            appearance.PreClose(cmp)
-            Dim lenx As Integer = 0
-            Dim bf1() As Byte = New Byte(8191) {}
-            Dim hashAlgorithm1 As HashAlgorithm = New SHA1CryptoServiceProvider()
-            Dim aa As Stream = appearance.RangeStream
+            Dim exclusionSizes As NullValueDictionary(Of PdfName, Integer) = New NullValueDictionary(Of PdfName, Integer)()
+            exclusionSizes(PdfName.CONTENTS) = 8002
+            appearance.PreClose(exclusionSizes)
+            Dim bytesRead As Integer = 0
+            Dim buffer() As Byte = New Byte(8191) {}
+            Dim hasher As HashAlgorithm = New SHA1CryptoServiceProvider()
+            Dim rangeStream As Stream = appearance.RangeStream
             While True
-                lenx = aa.Read(bf1, 0, 8192)
-                If (lenx > 0) Then
-                    hashAlgorithm1.TransformBlock(bf1, 0, lenx, bf1, 0)
+                bytesRead = rangeStream.Read(buffer, 0, 8192)
+                If (bytesRead > 0) Then
+                    hasher.TransformBlock(buffer, 0, bytesRead, buffer, 0)
                 Else
                     Exit While
                 End If
             End While
-            hashAlgorithm1.TransformFinalBlock(bf1, 0, 0)
-            Dim sig As Byte() = SignMsg(hashAlgorithm1.Hash, card2, False)
+            hasher.TransformFinalBlock(buffer, 0, 0)
+            Dim sig As Byte() = SignMsg(hasher.Hash, card2, False)
             Dim dic2 As PdfDictionary = New PdfDictionary()
             Dim outc As Byte() = New Byte(3999) {}
             Array.Copy(sig, 0, outc, 0, sig.Length)
@@ -147,7 +147,7 @@ Public Class Gen3CDSign
         Return "1"
     End Function
     Public Function SelectCertificate2(ByVal Nm As String, ByVal emal As String, ByVal sno As String) As String
-        Dim i1 As Integer
+        Dim found As Integer
         If (LicInf <> "DARETOCRACKME!") Then Return "-1"
         CertSel2 = False
         Try
@@ -156,21 +156,21 @@ Public Class Gen3CDSign
             store.Open(OpenFlags.ReadOnly)
             Dim FoundCertificates As System.Security.Cryptography.X509Certificates.X509Certificate2Collection = store.Certificates
             store.Close()
-            i1 = 0
+            found = 0
         For Each card2 In FoundCertificates
             If (card2.GetNameInfo(System.Security.Cryptography.X509Certificates.X509NameType.SimpleName, False) = Nm) And _
                 (card2.GetNameInfo(System.Security.Cryptography.X509Certificates.X509NameType.EmailName, False) = emal) And _
                 (card2.SerialNumber = sno) Then
-                i1 = 1
+                found = 1
                 Exit For
             End If
         Next
-            If (i1 = 0) Then card2 = Nothing
+            If (found = 0) Then card2 = Nothing
             If (card2 Is Nothing) Then Return "-2"
             ' The BouncyCastle parser outputs certificates instead of certificate entries. That's fine in this case.
-            Dim cpc As New Org.BouncyCastle.X509.X509CertificateParser
+            Dim certParser As New Org.BouncyCastle.X509.X509CertificateParser
             ReDim chain2(0)
-            chain2(0) = cpc.ReadCertificate(card2.RawData)
+            chain2(0) = certParser.ReadCertificate(card2.RawData)
             CertSel2 = True
             Return "1"
         Catch ex As Exception
