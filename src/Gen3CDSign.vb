@@ -125,7 +125,7 @@ Public Class Gen3CDSign
             Dim hasher As HashAlgorithm = New SHA1CryptoServiceProvider()
             Dim rangeStream As Stream = appearance.RangeStream
             While True
-                bytesRead = rangeStream.Read(buffer, 0, 8192)
+                bytesRead = rangeStream.Read(buffer, 0, buffer.Length)
                 If (bytesRead > 0) Then
                     hasher.TransformBlock(buffer, 0, bytesRead, buffer, 0)
                 Else
